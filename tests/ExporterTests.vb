@@ -5,18 +5,18 @@ Public Class ExporterTests
     ' Makes roads.db from the statements, a task file naming WMS1 to WMS3, and runs the task.
     Private Function Run(ByVal sStatements As String, Optional ByVal sDatabase As String = "roads.db") As Boolean
         IO.Directory.CreateDirectory(_root)
-        Using cn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & IO.Path.Combine(_root, "roads.db"))
+        Using cn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & PathOf("roads.db"))
             cn.Open()
             Using cmd As New Mono.Data.Sqlite.SqliteCommand("CREATE TABLE roads (FOID TEXT, UserName TEXT, Name TEXT, GEOM TEXT);" & sStatements, cn)
                 cmd.ExecuteNonQuery()
             End Using
         End Using
-        IO.File.WriteAllLines(IO.Path.Combine(_root, "task.txt"), {
-            "CONNECTION=Provider=SQLOLEDB;Data Source=" & IO.Path.Combine(_root, sDatabase),
+        IO.File.WriteAllLines(PathOf("task.txt"), {
+            "CONNECTION=Provider=SQLOLEDB;Data Source=" & PathOf(sDatabase),
             "SQL=SELECT FOID, UserName, Name, GEOM FROM roads WHERE Name <> 'x'",
             "FEATURE=Road", "WMS1=Streets", "WMS2=Aerial", "WMS3=Topo"})
-        IO.File.WriteAllLines(IO.Path.Combine(_root, "Streets.txt"), {"ROOTURL=http://localhost/wms?l=\''s\''", "TILEM=", "TILEPIX="})
-        IO.File.WriteAllLines(IO.Path.Combine(_root, "Topo.txt"), {"ROOTURL=http://localhost/topo", "TILEM=1", "TILEPIX=2"})
+        IO.File.WriteAllLines(PathOf("Streets.txt"), {"ROOTURL=http://localhost/wms?l=\''s\''", "TILEM=", "TILEPIX="})
+        IO.File.WriteAllLines(PathOf("Topo.txt"), {"ROOTURL=http://localhost/topo", "TILEM=1", "TILEPIX=2"})
         Dim exporter As New miveVel.JflToOleExporter
         AddHandler exporter.eProgress, Sub(sMsg) _messages.Add(sMsg)
         Return exporter.GenerateBatchJFLS(_root, "task.txt")
