@@ -59,26 +59,29 @@ Public Class JflToOleExporter
 
 
         Dim n As Integer = 0
-        If rs.HasRows Then
-            While rs.Read()
-                Try
-                    Dim resultProperties As List(Of String) = New List(Of String)
-                    For i As Integer = 0 To rs.FieldCount - 1
-                        Dim sName As String = rs.GetName(i)
-                        Dim sValue As String = rs.GetValue(i).ToString
-                        resultProperties.Add(sName & vbTab & sValue)
+        Try
+            If rs.HasRows Then
+                While rs.Read()
+                    Try
+                        Dim resultProperties As List(Of String) = New List(Of String)
+                        For i As Integer = 0 To rs.FieldCount - 1
+                            Dim sName As String = rs.GetName(i)
+                            Dim sValue As String = rs.GetValue(i).ToString
+                            resultProperties.Add(sName & vbTab & sValue)
 
-                    Next
-                    resultRows.Add(resultProperties)
-                    n = n + 1
-                Catch ex As Exception
-                    MsgBox("err:" & ex.Message)
-                End Try
+                        Next
+                        resultRows.Add(resultProperties)
+                        n = n + 1
+                    Catch ex As Exception
+                        MsgBox("err:" & ex.Message)
+                    End Try
 
-            End While
+                End While
 
-        End If
-        rs.Close()
+            End If
+        Finally
+            rs.Close()
+        End Try
 
         Return resultRows
 
@@ -240,20 +243,23 @@ Public Class JflToOleExporter
         Dim sconnectString As String = pelritoUtils.GetSetting("CONNECTION", sTaskDefinitionFile)
         If Connect(sconnectString) = False Then Return False
 
-        Dim sSQL As String = pelritoUtils.GetSetting("SQL", sTaskDefinitionFile)
-        Dim sFEATURE As String = pelritoUtils.GetSetting("FEATURE", sTaskDefinitionFile)
+        Try
+            Dim sSQL As String = pelritoUtils.GetSetting("SQL", sTaskDefinitionFile)
+            Dim sFEATURE As String = pelritoUtils.GetSetting("FEATURE", sTaskDefinitionFile)
 
-        Dim resultRows As List(Of List(Of String)) = ExecuteSQL(sSQL)
+            Dim resultRows As List(Of List(Of String)) = ExecuteSQL(sSQL)
 
-        For Each resultProperties As List(Of String) In resultRows
-            Dim sJFLfile As String = CreateJFL(resultProperties, sFEATURE, sRootFolder & "\outbox")
-            ' An empty path means the row lacked UserName or FOID, so no cache requests are made
-            ' for it.
-            If sJFLfile <> "" Then GenerateWMSCacheCalls(sJFLfile, sTaskDefinitionFile)
-        Next
+            For Each resultProperties As List(Of String) In resultRows
+                Dim sJFLfile As String = CreateJFL(resultProperties, sFEATURE, sRootFolder & "\outbox")
+                ' An empty path means the row lacked UserName or FOID, so no cache requests are made
+                ' for it.
+                If sJFLfile <> "" Then GenerateWMSCacheCalls(sJFLfile, sTaskDefinitionFile)
+            Next
 
 
-        Disconnect()
+        Finally
+            Disconnect()
+        End Try
         Return True
     End Function
 

@@ -78,6 +78,14 @@ Public Class ExporterTests
     End Sub
 
     <Fact>
+    Public Sub FailingQueryStillClosesTheDatabase()
+        Assert.ThrowsAny(Of Exception)(Function() Run("ALTER TABLE roads RENAME TO streets;"))
+        Dim openFiles = From f In IO.Directory.GetFiles("/proc/self/fd") Let link = New Mono.Unix.UnixSymbolicLinkInfo(f)
+                        Where link.Exists Select link.ContentsPath
+        Assert.DoesNotContain(PathOf("roads.db"), openFiles)
+    End Sub
+
+    <Fact>
     Public Sub RowWithoutUserNameOrFoidGivesNoJob()
         Assert.True(Run("INSERT INTO roads VALUES ('F1', '', 'a', 'POINT (1 1)'), (NULL, 'bob', 'b', 'POINT (1 1)');"))
         Assert.Empty(IO.Directory.GetFiles(PathOf("outbox"), "*", IO.SearchOption.AllDirectories))
