@@ -58,7 +58,6 @@ Public Class JflToOleExporter
         Dim rs As OleDbDataReader = cmd.ExecuteReader()
 
 
-        Dim n As Integer = 0
         Try
             If rs.HasRows Then
                 While rs.Read()
@@ -71,7 +70,6 @@ Public Class JflToOleExporter
 
                         Next
                         resultRows.Add(resultProperties)
-                        n = n + 1
                     Catch ex As Exception
                         MsgBox("err:" & ex.Message)
                     End Try
